@@ -119,7 +119,7 @@ Try
 	p.StandardInput.WriteLine("		if($i ~ fugo){")
 	p.StandardInput.WriteLine("				if( b != """"  && a !="""" ){")
 	p.StandardInput.WriteLine("					match(b,/^[0-9]+/);")
-	p.StandardInput.WriteLine("					a = b ""\t"" a "" "" b;")
+	p.StandardInput.WriteLine("					a = b ""\t"" a b;")
 	' RLENGTH is the count of leading digits. acomp sorts on it first, so 9 comes before 10. It is
 	' -1 when the numeral has no leading digit.
 	p.StandardInput.WriteLine("				 	aaa[a]=RLENGTH;")

@@ -3,6 +3,7 @@
 Public Class AppTests
 	Implements IDisposable
 	Const Spec As String = "The housing 12 has a lid 14." & vbLf & _
+		"The shaft 10 lid 14 is open." & vbLf & _
 		"As shown in FIG. 1, the base 9 supports a shaft 10 and a lever 11a." & vbLf & _
 		"FIGS. 2 and 3 show the lid 14 in section, and Fig. 4A shows the spring 16." & vbLf & _
 		"FIG. 12 is a view of the device according to claim 1." & vbLf
