@@ -2,7 +2,7 @@ Option Explicit
 Class Script2exe
 Public Shared Sub Main( ByVal args() As String)
 Dim startInfo As System.Diagnostics.ProcessStartInfo
-Dim TMPFILE,CONTENTS As String
+Dim TMPFILE As String
 Dim PROG As String = "mawk.exe"
 Dim MBCSPATCH As String = " {1.3.3 Adaptation for MBCS (P. yedoensis R28) by KIMURA Koichi} "
 ' "-f -" makes mawk read the awk program from its standard input, so the text has to come from
@@ -24,7 +24,6 @@ startInfo = New System.Diagnostics.ProcessStartInfo(PROG)
 startInfo.Arguments = ARGS1
 startInfo.UseShellExecute = False
 startInfo.RedirectStandardInput = True
-CONTENTS = Nothing
 TMPFILE = Nothing
 p = Nothing
 If Console.IsInputRedirected Then
@@ -32,8 +31,7 @@ If Console.IsInputRedirected Then
 	' Characters that Shift_JIS cannot encode are written as "?".
 	Dim enc As System.Text.Encoding = System.Text.Encoding.GetEncoding("Shift_JIS")
 	Dim stream As New System.IO.StreamWriter(TMPFILE, false, enc)
-	CONTENTS = Console.In.ReadToEnd()
-	stream.Write(CONTENTS)
+	stream.Write(Console.In.ReadToEnd())
 	stream.Close()
 	' The temp file goes last, after any NOISE.txt argument, because mawk's own stdin carries the
 	' program.
